@@ -11,29 +11,27 @@ Public Enum Theme
 End Enum
 
 Public Class Accent
-    Public ReadOnly Property Name As String
     Public ReadOnly Property Brush As SolidColorBrush
 
-    Public Sub New(name As String, color As Color)
-        Me.Name = name
+    Public Sub New(color As Color)
         Brush = New SolidColorBrush(color)
     End Sub
 End Class
 
 Public NotInheritable Class ThemeManager
     Public Shared ReadOnly Property DefaultAccents As Accent() = {
-        New Accent("Red", Color.FromRgb(&HE5, &H14, &H0)),
-        New Accent("Green", Color.FromRgb(&H60, &HA9, &H17)),
-        New Accent("Blue", Color.FromRgb(&H11, &H9E, &HDA)),
-        New Accent("Purple", Color.FromRgb(&H65, &H4A, &HDB)),
-        New Accent("Orange", Color.FromRgb(&HFA, &H68, &H0))}
+        New Accent(Color.FromRgb(&HE5, &H14, &H0)),
+        New Accent(Color.FromRgb(&H60, &HA9, &H17)),
+        New Accent(Color.FromRgb(&H11, &H9E, &HDA)),
+        New Accent(Color.FromRgb(&H65, &H4A, &HDB)),
+        New Accent(Color.FromRgb(&HFA, &H68, &H0))}
 
     ''' <summary>
     ''' Gives the window the theme's background and text colours, and the accent's colour on its border.
     ''' </summary>
-    Public Shared Sub ChangeTheme(window As Window, accent As Accent, theme As Theme)
-        window.Background = If(theme = Theme.Dark, Brushes.Black, Brushes.White)
-        window.Foreground = If(theme = Theme.Dark, Brushes.White, Brushes.Black)
+    Public Shared Sub ChangeTheme(window As Window, accent As Accent, windowTheme As Theme)
+        window.Background = If(windowTheme = Theme.Dark, Brushes.Black, Brushes.White)
+        window.Foreground = If(windowTheme = Theme.Dark, Brushes.White, Brushes.Black)
         window.BorderBrush = accent.Brush
         window.BorderThickness = New Thickness(1)
     End Sub
