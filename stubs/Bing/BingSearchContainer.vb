@@ -29,7 +29,7 @@ Namespace Bing
             For Each line As String In File.ReadAllLines(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "BingCatalogue.txt"))
                 If line.StartsWith("#") Then Continue For
                 Dim fields As String() = line.Split(ControlChars.Tab)
-                If words.All(Function(word) Holds(If(word.StartsWith("site:"), fields(1), fields(0)), If(word.StartsWith("site:"), word.Substring(5), word))) Then
+                If words.All(Function(word) If(word.StartsWith("site:"), Holds(fields(1), word.Substring(5)), Holds(fields(0), word))) Then
                     results.Add(New VideoResult With {.Title = fields(0), .MediaUrl = fields(1), .Thumbnail = New Thumbnail With {.MediaUrl = fields(2)}, .RunTime = CInt(fields(3))})
                 End If
             Next
