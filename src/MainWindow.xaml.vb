@@ -698,7 +698,7 @@ clsPendingDownloads._DownloadQue.Item(0).FormatToUse
 
     Sub UpdateCheck()
         Try
-            Dim httpreq As HttpWebRequest = HttpWebRequest.Create("http://203.0.113.10/updates/YoutubeDownloader.txt")
+            Dim httpreq As HttpWebRequest = HttpWebRequest.Create(My.Settings.settingUpdateURL)
 
             Dim httpres As HttpWebResponse = httpreq.GetResponse()
             Dim htmlstr As IO.StreamReader

@@ -31,6 +31,15 @@ Namespace My
                 Me("settingDownloadPath") = value
             End Set
         End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),
+         Global.System.Configuration.DefaultSettingValueAttribute("http://localhost:8000/updates/YoutubeDownloader.txt")>
+        Public ReadOnly Property settingUpdateURL() As String
+            Get
+                Return CType(Me("settingUpdateURL"), String)
+            End Get
+        End Property
     End Class
 End Namespace
 
