@@ -68,6 +68,6 @@ Public Class winPreview
     End Sub
 
     Private Sub lblXP_MouseUp(sender As Object, e As MouseButtonEventArgs) Handles lblXP.MouseUp
-        Process.Start("http://203.0.113.10/wiki/Youtube-Downloader-Video-Viewer.ashx")
+        Process.Start(My.Settings.settingViewerHelpURL)
     End Sub
 End Class

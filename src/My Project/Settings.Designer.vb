@@ -40,6 +40,15 @@ Namespace My
                 Return CType(Me("settingUpdateURL"), String)
             End Get
         End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),
+         Global.System.Configuration.DefaultSettingValueAttribute("http://localhost:8000/wiki/Youtube-Downloader-Video-Viewer.html")>
+        Public ReadOnly Property settingViewerHelpURL() As String
+            Get
+                Return CType(Me("settingViewerHelpURL"), String)
+            End Get
+        End Property
     End Class
 End Namespace
 
