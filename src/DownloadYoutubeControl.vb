@@ -13,8 +13,8 @@ Public Class DownloadYoutubeControl
 
     Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
     ''' <summary>
-    ''' These lists are never cleared, so a second YouTubeVideoURL call on the same instance adds to
-    ''' the results of the first.
+    ''' YouTubeVideoURL clears these lists, and the chosen link and format, first, so a second call on
+    ''' the same instance keeps nothing of the first.
     ''' </summary>
     Dim linksFound As New List(Of String)
     Dim linksFoundCleaned As New List(Of String)
@@ -27,6 +27,8 @@ Public Class DownloadYoutubeControl
     Public Function YouTubeVideoURL(ByVal url As String) As String
 
         Try
+            linksFound.Clear() : linksFoundCleaned.Clear() : FormatsFound.Clear()
+            propDownloadLink = Nothing : propDirectDownloadString = Nothing : propSelectedFormat = Nothing
             ' The $ suffix makes this a String. It holds the page text, not a client object.
             Dim WebClient$
             Dim strYoutubeVidThumbnail As String, strCleanUpCharactersInString As String
@@ -111,13 +113,10 @@ Public Class DownloadYoutubeControl
 
     Private Function DoParse(ByVal strInputHtml As String) As String
 
-        ' Holds indexes 0 to 20. A 22nd match throws, and YouTubeVideoURL then returns the
-        ' exception message.
-        Dim strFound(20) As String
-
         ' Each match runs from a | to the last url= on its line, since the dot stops at the line
         ' breaks inserted before each link.
         Dim regexInput As New Regex("\|.*url=") : Dim matches As MatchCollection = regexInput.Matches(strInputHtml)
+        Dim strFound(matches.Count - 1) As String
 
         For Each m As Match In matches
             Dim str As String = m.Groups(2).Value
@@ -321,8 +320,8 @@ Public Class DownloadYoutubeControl
             propDownloadLink = value
             ' Setting the link always rewrites _YouTubeDirectDownloadLink, so a value set there
             ' directly lasts only until the next link is assigned.
-            propDirectDownloadString = "Response.AppendHeader(""Refresh"", ""0; url=""" + value + ")"
-            OnDLlinkPropertyChanged(propDownloadLink)
+            propDirectDownloadString = "Response.AppendHeader(""Refresh"", ""0; url=" + value + """)"
+            OnDLlinkPropertyChanged("_YoutubeVidDownloadLink")
         End Set
     End Property
 
@@ -333,7 +332,7 @@ Public Class DownloadYoutubeControl
             Return propThumb
         End Get
         Set(ByVal value As String)
-            propThumb = value : OnPropertyChanged(propThumb)
+            propThumb = value : OnPropertyChanged("_YoutubeVidThumbnail")
         End Set
     End Property
 

@@ -19,10 +19,6 @@ Public Class clsURLDecode
             strStringToDecode = Regex.Replace(strStringToDecode, "%22", Chr(34))
             strStringToDecode = Regex.Replace(strStringToDecode, "%23", "#")
             strStringToDecode = Regex.Replace(strStringToDecode, "%24", "$")
-            ' Order matters here. This turns %25 into a bare %, which later lines can match again.
-            ' For example, %253A becomes %3A here and then a colon at the %3A line. Codes handled
-            ' above this line are not revisited in the same call.
-            strStringToDecode = Regex.Replace(strStringToDecode, "%25", "%")
             strStringToDecode = Regex.Replace(strStringToDecode, "%26", "&")
             strStringToDecode = Regex.Replace(strStringToDecode, "%27", Chr(39))
             strStringToDecode = Regex.Replace(strStringToDecode, "%28", "(")
@@ -97,6 +93,9 @@ Public Class clsURLDecode
             strStringToDecode = Regex.Replace(strStringToDecode, "%78", "x")
             strStringToDecode = Regex.Replace(strStringToDecode, "%79", "y")
             strStringToDecode = Regex.Replace(strStringToDecode, "%7A", "z")
+            ' This runs last, so the bare % it leaves is not decoded again in the same call. For
+            ' example, %253A becomes %3A, which only a second call turns into a colon.
+            strStringToDecode = Regex.Replace(strStringToDecode, "%25", "%")
 
             Dim str As String = strStringToDecode
             Return str

@@ -24,7 +24,7 @@ Public Class PageReaderTests
     End Function
 
     ''' <summary>Serves the page once on 127.0.0.1 and reads it as getVideoInfo does.</summary>
-    Private Shared Function ReadPage(page As String, ByRef returned As String) As DownloadYoutubeControl
+    Private Shared Function ReadPage(page As String, ByRef returned As String, Optional getinfo As DownloadYoutubeControl = Nothing) As DownloadYoutubeControl
         Dim address As String = "http://127.0.0.1:" & FreePort() & "/"
         Using listener As New HttpListener
             listener.Prefixes.Add(address)
@@ -35,7 +35,7 @@ Public Class PageReaderTests
                                        context.Response.OutputStream.Write(body, 0, body.Length)
                                        context.Response.Close()
                                    End Sub)
-            Dim getinfo As New DownloadYoutubeControl
+            If getinfo Is Nothing Then getinfo = New DownloadYoutubeControl
             returned = getinfo.YouTubeVideoURL(address & "watch?v=abc_DEF-12&t=1")
             serving.Wait(5000)
             Return getinfo
@@ -47,7 +47,10 @@ Public Class PageReaderTests
         Dim page As String = "<html><head><title>My Video - Part 1 - YouTube</title></head><body><embed flashvars=""fmt_stream_map=" &
             StreamMap("id%3D1%26type%3Dvideo%252Fwebm&itag=43", "id%3D2%26type%3Dvideo%252Fmp4%253B%2520codecs%253Davc1&itag=18") & """></body></html>"
         Dim returned As String = Nothing
-        Dim getinfo As DownloadYoutubeControl = ReadPage(page, returned)
+        Dim changed As New List(Of String)
+        Dim getinfo As New DownloadYoutubeControl
+        AddHandler getinfo.PropertyChanged, Sub(sender, e) changed.Add(e.PropertyName)
+        ReadPage(page, returned, getinfo)
 
         Assert.StartsWith("url=" & vbCrLf & "|http://o-o---preferred---sn-a1.c.youtube.com/videoplayback?id=1&type=video/webm", returned)
         Assert.Equal("My Video - Part 1 - YouTube", getinfo._YoutubeVidTitle)
@@ -56,6 +59,27 @@ Public Class PageReaderTests
         Assert.Equal("MP4", getinfo._YoutubeVidSelectedFormat)
         Assert.Equal("http://o-o---preferred---sn-a1.c.youtube.com/videoplayback?id=2&type=video/mp4; codecs=avc1&itag=18", getinfo._YoutubeVidDownloadLink)
         Assert.Equal(2, getinfo._AllYoutubeVidLinks.Count)
+        Assert.Equal("Response.AppendHeader(""Refresh"", ""0; url=" & getinfo._YoutubeVidDownloadLink & """)", getinfo._YouTubeDirectDownloadLink)
+        Assert.Equal({"_YoutubeVidThumbnail", "_YoutubeVidDownloadLink"}, changed)
+    End Sub
+
+    <Fact>
+    Public Sub ASecondVideoOnTheSameReaderLeavesNoLinkOfTheFirst()
+        Dim getinfo As DownloadYoutubeControl = ReadPage(StreamMap("id%3D1%26type%3Dvideo%252Fmp4&itag=18"), Nothing)
+        ReadPage(StreamMap("id%3D2%26type%3Dvideo%252Fwebm&itag=43"), Nothing, getinfo)
+
+        Assert.Equal("WEBM", getinfo._YoutubeVidSelectedFormat)
+        Assert.Equal("http://o-o---preferred---sn-a1.c.youtube.com/videoplayback?id=2&type=video/webm&itag=43", getinfo._YoutubeVidDownloadLink)
+        Assert.Equal(1, getinfo._AllYoutubeVidLinks.Count)
+    End Sub
+
+    <Fact>
+    Public Sub APageWithMoreThan21LinksKeepsEveryLink()
+        Dim links As String() = Enumerable.Range(1, 25).Select(Function(i) "id%3D" & i & "%26type%3Dvideo%252Fwebm&itag=43").ToArray()
+        Dim getinfo As DownloadYoutubeControl = ReadPage(StreamMap(links), Nothing)
+
+        Assert.Equal(25, getinfo._AllYoutubeVidLinks.Count)
+        Assert.Equal("WEBM", getinfo._YoutubeVidSelectedFormat)
     End Sub
 
     <Fact>
@@ -100,7 +124,7 @@ Public Class PageReaderTests
         Dim decoder As New clsURLDecode
         Dim once As String = decoder.DecodeString("a%2521b%20c%253Ad%2fe%41f%2F")
 
-        Assert.Equal("a%21b c:d%2fe%41f/", once)
+        Assert.Equal("a%21b c%3Ad%2fe%41f/", once)
         Assert.Equal("a!b c:d%2fe%41f/", decoder.DecodeString(once))
     End Sub
 End Class
