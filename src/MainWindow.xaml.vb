@@ -75,7 +75,7 @@ Class MainWindow
     End Sub
     Sub setdownloadfolder()
         Try
-            My.Settings.settingDownloadPath = Environment.GetFolderPath(Environment.SpecialFolder.MyVideos)
+            If String.IsNullOrEmpty(My.Settings.settingDownloadPath) Then My.Settings.settingDownloadPath = Environment.GetFolderPath(Environment.SpecialFolder.MyVideos)
             My.Settings.Save()
             My.Settings.Reload()
             lblDrivePath.Content = My.Settings.settingDownloadPath.ToString
@@ -247,6 +247,8 @@ Class MainWindow
             If Not clsPendingDownloads._DownloadQue.Any(Function(p) p.DLTitle = strFormattedMovieTitle) And Not String.IsNullOrEmpty(strMoviePreviewURL) Then
                 clsPendingDownloads._DownloadQue.Add(New clsQue(strFormattedMovieTitle, strMoviePreviewURL, strFormatToUse))
                 transAddedToDownloads.Content = strFormattedMovieTitle & " added."
+            ElseIf String.IsNullOrEmpty(strMoviePreviewURL) Then
+                MsgBox("Error Getting Video Link. Please Select Another Video")
             Else
                 MsgBox(strFormattedMovieTitle & " Already Added")
 
@@ -282,6 +284,8 @@ Class MainWindow
             If Not clsPendingDownloads._DownloadQue.Any(Function(p) p.DLTitle = strFormattedMovieTitle) And Not String.IsNullOrEmpty(strMoviePreviewURL) Then
                 clsPendingDownloads._DownloadQue.Add(New clsQue(strFormattedMovieTitle, strMoviePreviewURL, strFormatToUse))
                 transAddedToDownloads.Content = strFormattedMovieTitle & " added."
+            ElseIf String.IsNullOrEmpty(strMoviePreviewURL) Then
+                MsgBox("Error Getting Video Link. Please Select Another Video")
             Else
                 MsgBox(strFormattedMovieTitle & " Already Added")
 
@@ -314,6 +318,7 @@ Class MainWindow
 
     Sub getVideoInfo()
         Try
+            ClearErrors()
 
             Dim getinfo As New DownloadYoutubeControl
             getinfo.YouTubeVideoURL(_ytURLtoGet)
@@ -378,6 +383,7 @@ Class MainWindow
         If boolDownloaderbusy1 Then
 
             MsgBox("Downloader Is Currently Busy")
+            Exit Sub
 
         End If
         While clsPendingDownloads._DownloadQue.Count > 0
@@ -421,7 +427,7 @@ clsPendingDownloads._DownloadQue.Item(0).FormatToUse
     Private _startDate As DateTime = DateTime.Now
     Public Property startDateTime As DateTime
         Get
-            Return DateTime.Now
+            Return _startDate
         End Get
         Set(ByVal value As DateTime)
             _startDate = value
@@ -439,6 +445,7 @@ clsPendingDownloads._DownloadQue.Item(0).FormatToUse
 
             If Not IO.Directory.Exists(My.Settings.settingDownloadPath) Then
                 MsgBox("Check Your Download Folder In The Settings Tab. Path is invalid currently")
+                boolDownloaderbusy1 = False
                 Exit Sub
             End If
 
@@ -464,6 +471,7 @@ clsPendingDownloads._DownloadQue.Item(0).FormatToUse
                 DownloadingFile = strLocalFileNoPath
 
                 boolDownloaderbusy1 = True
+                startDateTime = DateTime.Now
                 client.DownloadFileAsync(New Uri(urltoget), localfile)
 
                 prgctlProgress.Visibility = Visibility.Visible
@@ -501,7 +509,7 @@ clsPendingDownloads._DownloadQue.Item(0).FormatToUse
             Dim nonDecimalPercentage As Integer = Int32.Parse(Math.Truncate(Percentage).ToString())
             prgctlProgress.Value = nonDecimalPercentage
             If (DateTime.Now - _startDate).Seconds > 0 Then
-                Dim SpeedBps As Double = (e.BytesReceived / 1000)
+                Dim SpeedBps As Double = (e.BytesReceived / 1000) / (DateTime.Now - _startDate).TotalSeconds
                 Dim EstimatedSecondsRemaining As Double = ((e.TotalBytesToReceive - e.BytesReceived) / 1000 / SpeedBps)
                 Dim EstimatedTime As String = [String].Empty
                 lblctlProgressPercent.Content = (e.BytesReceived / 1000).ToString("n0") + " bytes received of " + (e.TotalBytesToReceive / 1000).ToString("n0") + ": " + e.ProgressPercentage.ToString() + "% at " + SpeedBps.ToString("n0") & "kb/s"
@@ -518,18 +526,19 @@ clsPendingDownloads._DownloadQue.Item(0).FormatToUse
         boolDownloaderbusy1 = False
         If downloadError Is Nothing Then
             lblctlDownloadTitle.Content = DownloadingFile + " Completed"
+        Else
+            lblctlDownloadTitle.Content = DownloadingFile + " Failed: " + downloadError.Message
+        End If
+        If downloadQue.Count > 0 Then
+            Dim strUrltoDownload As String
+            Dim strLocalFile As String
 
-            If downloadQue.Count > 0 Then
-                Dim strUrltoDownload As String
-                Dim strLocalFile As String
 
+            strUrltoDownload = System.Text.RegularExpressions.Regex.Replace(CType(downloadQue(0).ToString, String), "##STRINGSPLIT##.*", "")
+            strLocalFile = System.Text.RegularExpressions.Regex.Replace(CType(downloadQue(0).ToString, String), "http://.*itag=\d+##STRINGSPLIT##|http://.*itag=\d##STRINGSPLIT##", "")
+            boolDownloaderbusy1 = False
+            DoDownload1(strUrltoDownload, strLocalFile)
 
-                strUrltoDownload = System.Text.RegularExpressions.Regex.Replace(CType(downloadQue(0).ToString, String), "##STRINGSPLIT##.*", "")
-                strLocalFile = System.Text.RegularExpressions.Regex.Replace(CType(downloadQue(0).ToString, String), "http://.*itag=\d+##STRINGSPLIT##|http://.*itag=\d##STRINGSPLIT##", "")
-                boolDownloaderbusy1 = False
-                DoDownload1(strUrltoDownload, strLocalFile)
-
-            End If
         End If
         Try
 
@@ -542,7 +551,7 @@ clsPendingDownloads._DownloadQue.Item(0).FormatToUse
     Private _startDate2 As DateTime = DateTime.Now
     Public Property startDateTime2 As DateTime
         Get
-            Return DateTime.Now
+            Return _startDate2
         End Get
         Set(ByVal value As DateTime)
             _startDate2 = value
@@ -598,6 +607,7 @@ clsPendingDownloads._DownloadQue.Item(0).FormatToUse
                 Dim Location As String
                 Location = My.Settings.settingDownloadPath & "\" & _DownloadingFile2
 
+                startDateTime2 = DateTime.Now
                 client2.DownloadFileAsync(New Uri(urltoget), Location)
 
             End If
@@ -624,7 +634,7 @@ clsPendingDownloads._DownloadQue.Item(0).FormatToUse
             Dim nonDecimalPercentage As Integer = Int32.Parse(Math.Truncate(Percentage).ToString())
             prgctlProgress2.Value = nonDecimalPercentage
             If (DateTime.Now - _startDate2).Seconds > 0 Then
-                Dim SpeedBps As Double = (e.BytesReceived / 1000)
+                Dim SpeedBps As Double = (e.BytesReceived / 1000) / (DateTime.Now - _startDate2).TotalSeconds
                 Dim EstimatedSecondsRemaining As Double = ((e.TotalBytesToReceive - e.BytesReceived) / 1000 / SpeedBps)
                 Dim EstimatedTime As String = [String].Empty
                 lblctlProgressPercent2.Content = (e.BytesReceived / 1000).ToString("n0") + " bytes received of " + (e.TotalBytesToReceive / 1000).ToString("n0") + ": " + e.ProgressPercentage.ToString() + "% at " + SpeedBps.ToString("n0") & "kb/s"
@@ -670,7 +680,7 @@ clsPendingDownloads._DownloadQue.Item(0).FormatToUse
             Dim fd As New System.Windows.Forms.FolderBrowserDialog()
 
 
-            fd.ShowDialog()
+            If fd.ShowDialog() <> System.Windows.Forms.DialogResult.OK Then Exit Sub
             fd.ShowNewFolderButton = True
 
             fd.RootFolder = Environment.SpecialFolder.Personal
@@ -704,14 +714,12 @@ clsPendingDownloads._DownloadQue.Item(0).FormatToUse
             Dim htmlstr As IO.StreamReader
             htmlstr = New IO.StreamReader(httpres.GetResponseStream)
             Dim strweb As String = htmlstr.ReadToEnd
-
-            strweb = System.Text.RegularExpressions.Regex.Replace(strweb, "\.", "")
+            htmlstr.Close() : httpres.Close()
 
             Dim asm As Reflection.Assembly = Reflection.Assembly.GetExecutingAssembly
             Dim verInfo As Version = asm.GetName().Version
-            Dim curversion As String = verInfo.ToString
-            curversion = System.Text.RegularExpressions.Regex.Replace(curversion, "\.", "")
-            If strweb > curversion Then
+            ' Compared as versions, part by part, so 10.0.0.0 is newer than 2.0.0.0.
+            If New Version(strweb.Trim) > verInfo Then
                 Process.Start("Updater.exe")
 
                 Me.Close()

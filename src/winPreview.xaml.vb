@@ -44,6 +44,8 @@ Public Class winPreview
             If Not clsPendingDownloads._DownloadQue.Any(Function(p) p.DLTitle = strTitle) And Not String.IsNullOrEmpty(strMoviePreviewURL) Then
                 clsPendingDownloads._DownloadQue.Add(New clsQue(strFormattedMovieTitle, strMoviePreviewURL, strFormatToUse))
               
+            ElseIf String.IsNullOrEmpty(strMoviePreviewURL) Then
+                MsgBox("Error Getting Video Link. Please Select Another Video")
             Else
 
                 MsgBox(strFormattedMovieTitle & " Already Added")
