@@ -29,10 +29,9 @@ Public Class DownloadYoutubeControl
         Try
             linksFound.Clear() : linksFoundCleaned.Clear() : FormatsFound.Clear()
             propDownloadLink = Nothing : propDirectDownloadString = Nothing : propSelectedFormat = Nothing
-            ' The $ suffix makes this a String. It holds the page text, not a client object.
-            Dim WebClient$
+            Dim strPageSource As String
             Dim strYoutubeVidThumbnail As String, strCleanUpCharactersInString As String
-            Dim lngMaxCharacters As Integer, regexClean As Regex
+            Dim intMaxCharacters As Integer, regexClean As Regex
             Dim strVideoFile As String
 
             strYoutubeVidThumbnail = "http://img.youtube.com/vi/"
@@ -52,50 +51,50 @@ Public Class DownloadYoutubeControl
             request = WebRequest.Create(url) : response = request.GetResponse()
 
             Using reader As New IO.StreamReader(response.GetResponseStream)
-                WebClient = reader.ReadToEnd() : reader.Close()
+                strPageSource = reader.ReadToEnd() : reader.Close()
             End Using
 
             ' (?s) lets the match span lines, and being greedy it runs from the first <title> to
             ' the last </title>. When there is no title, group 2 is empty.
             Dim regexTitle As New Regex("(?s)(<title>)(.*)(</title>)", RegexOptions.None)
-            Dim regexTitlematch As Match = regexTitle.Match(WebClient)
+            Dim regexTitlematch As Match = regexTitle.Match(strPageSource)
 
             Dim strTitleFromSource As String = regexTitlematch.Groups(2).Value
-            Dim strTitleFromSource2 As String = strTitleFromSource
+            Dim strFormattedTitle As String = strTitleFromSource
             strCleanUpCharactersInString = "(\W)" : regexClean = New Regex(strCleanUpCharactersInString)
 
-            lngMaxCharacters = 70
+            intMaxCharacters = 70
             ' \W drops every non-word character, spaces included, so "My Video - Part 1" becomes
             ' "MyVideoPart1" before the cut to 70 characters.
-            strTitleFromSource2 = regexClean.Replace(strTitleFromSource2, "")
+            strFormattedTitle = regexClean.Replace(strFormattedTitle, "")
 
-            If strTitleFromSource2.Length > lngMaxCharacters Then
-                strTitleFromSource2 = strTitleFromSource2.Substring(0, lngMaxCharacters)
+            If strFormattedTitle.Length > intMaxCharacters Then
+                strFormattedTitle = strFormattedTitle.Substring(0, intMaxCharacters)
             End If
 
-            Me._YoutubeFormattedTitle = strTitleFromSource2
+            Me._YoutubeFormattedTitle = strFormattedTitle
             Me._YoutubeVidTitle = strTitleFromSource
 
             'decode html and remove escape chars
             Dim clsURLDecode As New clsURLDecode
-            WebClient = clsURLDecode.DecodeString(WebClient)
+            strPageSource = clsURLDecode.DecodeString(strPageSource)
             ' The second pass decodes codes that only appeared after %25 became %. For example,
             ' %2521 gives %21 in the first pass and ! here.
-            WebClient = clsURLDecode.DecodeString(WebClient)
+            strPageSource = clsURLDecode.DecodeString(strPageSource)
             ' This must run before the backslash removal below, which would otherwise leave u0026
             ' in the text.
-            WebClient = Replace(WebClient, "\\u0026", "&")
-            WebClient = Replace(WebClient, "\", "") 'remove slash
+            strPageSource = Replace(strPageSource, "\\u0026", "&")
+            strPageSource = Replace(strPageSource, "\", "") 'remove slash
             ' The dot is a regex wildcard, so any character between youtube and com also matches.
-            WebClient = Regex.Replace(WebClient, "youtube.com&sig=", "youtube.com&signature=") 'needed
+            strPageSource = Regex.Replace(strPageSource, "youtube.com&sig=", "youtube.com&signature=") 'needed
 
             ' Without (?s), the greedy (.*) stays on one line. It still spans from the first
             ' preferred host to the last itag on that line, so one match can hold many links.
             Dim strRegex As String = "(url=http://o-o---preferred)(.*)(itag=\d\d|itag=\d)"
             Dim r As New Regex(strRegex, System.Text.RegularExpressions.RegexOptions.None)
-            Dim m As Match = r.Match(WebClient)
+            Dim m As Match = r.Match(strPageSource)
 
-            strVideoFile = m.Value.ToString()
+            strVideoFile = m.Value
 
             ' Puts each link on its own line, starting with |, which DoParse treats as the start
             ' of a link.
@@ -106,7 +105,7 @@ Public Class DownloadYoutubeControl
             Return strVideoFile
 
         Catch ex As Exception
-            Return ex.Message.ToString
+            Return ex.Message
         End Try
 
     End Function
@@ -116,17 +115,11 @@ Public Class DownloadYoutubeControl
         ' Each match runs from a | to the last url= on its line, since the dot stops at the line
         ' breaks inserted before each link.
         Dim regexInput As New Regex("\|.*url=") : Dim matches As MatchCollection = regexInput.Matches(strInputHtml)
-        Dim strFound(matches.Count - 1) As String
 
-        For Each m As Match In matches
-            Dim str As String = m.Groups(2).Value
-
-        Next
         Dim intCounter As Integer
         For intCounter = 0 To matches.Count - 1 Step 1
 
-            strFound(intCounter) = matches(intCounter).Value
-            linksFound.Add(strFound(intCounter))
+            linksFound.Add(matches(intCounter).Value)
         Next
 
         Dim regex2 As New Regex("&itag=\d+|""&itag=\d+|""&itag=\d+,|&itag=\d+,")
@@ -142,10 +135,9 @@ Public Class DownloadYoutubeControl
 
                 'get the format for the link found
                 Dim m2 As Match = regex2.Match(linksFound.Item(intCounter))
-                Dim str As String = m2.Value, str2 As String = m2.Value
                 ' GetFormatToUse compares whole entries, so only an exact value such as &itag=18
                 ' counts. A leading quote or a trailing comma makes it a different entry.
-                FormatsFound.Add(str)
+                FormatsFound.Add(m2.Value)
 
                 'clean up link to get url, remove | from start and x&itag= from end of link
                 Dim cleanLink As String = Regex.Replace(linksFound.Item(intCounter), "(""&itag=\d+|""&itag=\d+,)", "")
@@ -160,8 +152,7 @@ Public Class DownloadYoutubeControl
         End If
 
         ' Always returns an empty string. The results are left in the fields and properties.
-        Dim strOutput As String = ""
-        Return strOutput
+        Return ""
 
     End Function
 
@@ -183,11 +174,7 @@ Public Class DownloadYoutubeControl
 
     Public Function AllDownloadLinks(listAllDownloadLinks As List(Of String)) As List(Of String)
 
-        Dim returnValue As List(Of String)
-
-        returnValue = listAllDownloadLinks
-
-        Return returnValue
+        Return listAllDownloadLinks
     End Function
 
     Private Sub GetFormatToUse()
@@ -336,12 +323,12 @@ Public Class DownloadYoutubeControl
         End Set
     End Property
 
-    Protected Sub OnPropertyChanged(ByVal strThumb As String)
-        RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(strThumb))
+    Protected Sub OnPropertyChanged(ByVal propertyName As String)
+        RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(propertyName))
     End Sub
 
-    Protected Sub OnDLlinkPropertyChanged(ByVal strDownloadLink As String)
-        RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(strDownloadLink))
+    Protected Sub OnDLlinkPropertyChanged(ByVal propertyName As String)
+        RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(propertyName))
     End Sub
     Public propDirectDownloadString As String
 
