@@ -28,7 +28,6 @@ Public Class clsURLDecode
             strStringToDecode = Regex.Replace(strStringToDecode, "%2C", ",")
 
             strStringToDecode = Regex.Replace(strStringToDecode, "%2D", "-")
-            strStringToDecode = Regex.Replace(strStringToDecode, "%2D", "-")
             strStringToDecode = Regex.Replace(strStringToDecode, "%2E", ".")
             strStringToDecode = Regex.Replace(strStringToDecode, "%2F", "/")
             strStringToDecode = Regex.Replace(strStringToDecode, "%30", "0")
@@ -97,13 +96,11 @@ Public Class clsURLDecode
             ' example, %253A becomes %3A, which only a second call turns into a colon.
             strStringToDecode = Regex.Replace(strStringToDecode, "%25", "%")
 
-            Dim str As String = strStringToDecode
-            Return str
+            Return strStringToDecode
         Catch ex As Exception
             ' On any exception, the partly decoded text is returned with the error text appended.
             ' Callers get a string either way and cannot tell a failure apart by its type.
-            Dim str As String = strStringToDecode + "Error In URLDecode Class" + ex.Message
-            Return str
+            Return strStringToDecode + "Error In URLDecode Class" + ex.Message
 
         End Try
 
