@@ -21,11 +21,7 @@ Class MainWindow
         If boolDownloaderbusy1 Then
             Select Case MessageBox.Show("You have active downloads. Do you wish to close the program anyway?", "Cancel Download And Close?", MessageBoxButton.YesNo)
                 Case MessageBoxResult.Yes
-                    Try
-                        e.Cancel = False
-                    Catch
-                        e.Cancel = False
-                    End Try
+                    e.Cancel = False
 
                 Case MessageBoxResult.No
                     e.Cancel = True
@@ -78,7 +74,7 @@ Class MainWindow
             If String.IsNullOrEmpty(My.Settings.settingDownloadPath) Then My.Settings.settingDownloadPath = Environment.GetFolderPath(Environment.SpecialFolder.MyVideos)
             My.Settings.Save()
             My.Settings.Reload()
-            lblDrivePath.Content = My.Settings.settingDownloadPath.ToString
+            lblDrivePath.Content = My.Settings.settingDownloadPath
         Catch ex As Exception
 
         End Try
@@ -211,10 +207,10 @@ Class MainWindow
     Private Sub btnSmPreviewVideo_Click(sender As Object, e As RoutedEventArgs)
 
         Try
-            Dim strTitle As String = CType(sender, Button).Tag
+            Dim strURL As String = CType(sender, Button).Tag
 
-            If Not String.IsNullOrEmpty(strTitle) Then
-                _ytURLtoGet = strTitle
+            If Not String.IsNullOrEmpty(strURL) Then
+                _ytURLtoGet = strURL
                 startStory()
                 getVideoInfo()
                 If String.IsNullOrEmpty(strMoviePreviewURL) Then
@@ -228,7 +224,7 @@ Class MainWindow
                 preview.Show()
 
             End If
-            If String.IsNullOrEmpty(strTitle) Then
+            If String.IsNullOrEmpty(strURL) Then
                 storyError()
             End If
 
@@ -265,14 +261,14 @@ Class MainWindow
 
         Try
 
-            Dim strTitle As String = CType(sender, Button).Tag
+            Dim strURL As String = CType(sender, Button).Tag
 
-            If Not String.IsNullOrEmpty(strTitle) Then
-                _ytURLtoGet = strTitle
+            If Not String.IsNullOrEmpty(strURL) Then
+                _ytURLtoGet = strURL
                 startStory()
                 getVideoInfo()
             End If
-            If String.IsNullOrEmpty(strTitle) Then
+            If String.IsNullOrEmpty(strURL) Then
                 storyError()
             End If
 
@@ -299,12 +295,12 @@ Class MainWindow
     Public Property VideoURLFromSearch As String
     Private Sub Thumb_MouseUp(sender As Object, e As MouseButtonEventArgs)
         Try
-            Dim strTitle As String = CType(sender, Image).Tag
-            If Not String.IsNullOrEmpty(strTitle) Then
-                _VideoURLFromSearch = strTitle
+            Dim strURL As String = CType(sender, Image).Tag
+            If Not String.IsNullOrEmpty(strURL) Then
+                _VideoURLFromSearch = strURL
 
             End If
-            If String.IsNullOrEmpty(strTitle) Then
+            If String.IsNullOrEmpty(strURL) Then
                 storyError()
             End If
 
@@ -387,13 +383,13 @@ Class MainWindow
 
         End If
         While clsPendingDownloads._DownloadQue.Count > 0
-            Dim strFormat As String
-            strFormat = My.Settings.settingDownloadPath.ToString & "\" & clsPendingDownloads._DownloadQue.Item(0).DLTitle & "." &
+            Dim strLocalFile As String
+            strLocalFile = My.Settings.settingDownloadPath & "\" & clsPendingDownloads._DownloadQue.Item(0).DLTitle & "." &
 clsPendingDownloads._DownloadQue.Item(0).FormatToUse
             Dim urltodownload As String
-            urltodownload = CType(clsPendingDownloads._DownloadQue.Item(0).DLURL, String)
-            If Not String.IsNullOrEmpty(strFormat) And Not String.IsNullOrEmpty(urltodownload) Then
-                downloadQue.Enqueue(urltodownload & "##STRINGSPLIT##" & strFormat)
+            urltodownload = clsPendingDownloads._DownloadQue.Item(0).DLURL
+            If Not String.IsNullOrEmpty(strLocalFile) And Not String.IsNullOrEmpty(urltodownload) Then
+                downloadQue.Enqueue(urltodownload & "##STRINGSPLIT##" & strLocalFile)
             End If
             clsPendingDownloads._DownloadQue.RemoveAt(0)
         End While
@@ -402,8 +398,8 @@ clsPendingDownloads._DownloadQue.Item(0).FormatToUse
             Dim strLocalFile As String
 
 
-            strUrltoDownload = System.Text.RegularExpressions.Regex.Replace(CType(downloadQue(0).ToString, String), "##STRINGSPLIT##.*", "")
-            strLocalFile = System.Text.RegularExpressions.Regex.Replace(CType(downloadQue(0).ToString, String), "http://.*itag=\d+##STRINGSPLIT##|http://.*itag=\d##STRINGSPLIT##", "")
+            strUrltoDownload = System.Text.RegularExpressions.Regex.Replace(downloadQue(0).ToString, "##STRINGSPLIT##.*", "")
+            strLocalFile = System.Text.RegularExpressions.Regex.Replace(downloadQue(0).ToString, "http://.*itag=\d+##STRINGSPLIT##|http://.*itag=\d##STRINGSPLIT##", "")
             DoDownload1(strUrltoDownload, strLocalFile)
 
         End If
@@ -489,8 +485,8 @@ clsPendingDownloads._DownloadQue.Item(0).FormatToUse
                     Dim strLocalFile As String
 
 
-                    strUrltoDownload = System.Text.RegularExpressions.Regex.Replace(CType(downloadQue(0).ToString, String), "##STRINGSPLIT##.*", "")
-                    strLocalFile = System.Text.RegularExpressions.Regex.Replace(CType(downloadQue(0).ToString, String), "http://.*itag=\d+##STRINGSPLIT##|http://.*itag=\d##STRINGSPLIT##", "")
+                    strUrltoDownload = System.Text.RegularExpressions.Regex.Replace(downloadQue(0).ToString, "##STRINGSPLIT##.*", "")
+                    strLocalFile = System.Text.RegularExpressions.Regex.Replace(downloadQue(0).ToString, "http://.*itag=\d+##STRINGSPLIT##|http://.*itag=\d##STRINGSPLIT##", "")
                     DoDownload1(strUrltoDownload, strLocalFile)
                     MsgBox("Forbidden Video")
                 End If
@@ -502,16 +498,12 @@ clsPendingDownloads._DownloadQue.Item(0).FormatToUse
 
     Private Sub client_DownloadProgressChanged(ByVal sender As Object, ByVal e As DownloadProgressChangedEventArgs)
         Try
-            Dim Recieved As Double = Double.Parse(e.BytesReceived.ToString())
             lblctlDownloadTitle.Content = DownloadingFile
-            Dim Total As Double = Double.Parse(e.TotalBytesToReceive.ToString())
-            Dim Percentage As Double = (Recieved / Total) * 100
-            Dim nonDecimalPercentage As Integer = Int32.Parse(Math.Truncate(Percentage).ToString())
+            Dim Percentage As Double = (e.BytesReceived / e.TotalBytesToReceive) * 100
+            Dim nonDecimalPercentage As Integer = CInt(Math.Truncate(Percentage))
             prgctlProgress.Value = nonDecimalPercentage
             If (DateTime.Now - _startDate).Seconds > 0 Then
                 Dim SpeedBps As Double = (e.BytesReceived / 1000) / (DateTime.Now - _startDate).TotalSeconds
-                Dim EstimatedSecondsRemaining As Double = ((e.TotalBytesToReceive - e.BytesReceived) / 1000 / SpeedBps)
-                Dim EstimatedTime As String = [String].Empty
                 lblctlProgressPercent.Content = (e.BytesReceived / 1000).ToString("n0") + " bytes received of " + (e.TotalBytesToReceive / 1000).ToString("n0") + ": " + e.ProgressPercentage.ToString() + "% at " + SpeedBps.ToString("n0") & "kb/s"
             End If
         Catch ex As Exception
@@ -522,7 +514,6 @@ clsPendingDownloads._DownloadQue.Item(0).FormatToUse
     Private Sub client_DownloadFileCompleted(ByVal sender As Object, ByVal e As AsyncCompletedEventArgs)
         prgctlProgress.Visibility = Visibility.Hidden
         Dim downloadError = e.Error
-        Dim cancelled = e.Cancelled
         boolDownloaderbusy1 = False
         If downloadError Is Nothing Then
             lblctlDownloadTitle.Content = DownloadingFile + " Completed"
@@ -534,17 +525,12 @@ clsPendingDownloads._DownloadQue.Item(0).FormatToUse
             Dim strLocalFile As String
 
 
-            strUrltoDownload = System.Text.RegularExpressions.Regex.Replace(CType(downloadQue(0).ToString, String), "##STRINGSPLIT##.*", "")
-            strLocalFile = System.Text.RegularExpressions.Regex.Replace(CType(downloadQue(0).ToString, String), "http://.*itag=\d+##STRINGSPLIT##|http://.*itag=\d##STRINGSPLIT##", "")
+            strUrltoDownload = System.Text.RegularExpressions.Regex.Replace(downloadQue(0).ToString, "##STRINGSPLIT##.*", "")
+            strLocalFile = System.Text.RegularExpressions.Regex.Replace(downloadQue(0).ToString, "http://.*itag=\d+##STRINGSPLIT##|http://.*itag=\d##STRINGSPLIT##", "")
             boolDownloaderbusy1 = False
             DoDownload1(strUrltoDownload, strLocalFile)
 
         End If
-        Try
-
-        Catch ex As Exception
-
-        End Try
     End Sub
 
 #Region "Downloader2"
@@ -627,16 +613,12 @@ clsPendingDownloads._DownloadQue.Item(0).FormatToUse
 
         Try
 
-            Dim Recieved As Double = Double.Parse(e.BytesReceived.ToString())
             lblctlDownload2Title.Content = DownloadingFile2
-            Dim Total As Double = Double.Parse(e.TotalBytesToReceive.ToString())
-            Dim Percentage As Double = (Recieved / Total) * 100
-            Dim nonDecimalPercentage As Integer = Int32.Parse(Math.Truncate(Percentage).ToString())
+            Dim Percentage As Double = (e.BytesReceived / e.TotalBytesToReceive) * 100
+            Dim nonDecimalPercentage As Integer = CInt(Math.Truncate(Percentage))
             prgctlProgress2.Value = nonDecimalPercentage
             If (DateTime.Now - _startDate2).Seconds > 0 Then
                 Dim SpeedBps As Double = (e.BytesReceived / 1000) / (DateTime.Now - _startDate2).TotalSeconds
-                Dim EstimatedSecondsRemaining As Double = ((e.TotalBytesToReceive - e.BytesReceived) / 1000 / SpeedBps)
-                Dim EstimatedTime As String = [String].Empty
                 lblctlProgressPercent2.Content = (e.BytesReceived / 1000).ToString("n0") + " bytes received of " + (e.TotalBytesToReceive / 1000).ToString("n0") + ": " + e.ProgressPercentage.ToString() + "% at " + SpeedBps.ToString("n0") & "kb/s"
             End If
 
